@@ -106,6 +106,8 @@ Module arieler01
         bk1 = True
         sr = New System.IO.StreamReader(stwpath, System.Text.Encoding.GetEncoding("UTF-8"))
         ltkyp = False   '前の行のcharを見るフラグ（画像の連続処理関連
+        ' A copy that fails, or an image name outside the folder, throws: both files are closed first.
+        Try
         ' DoEvents inside the loop lets the status label repaint between lines.
         While sr.Peek > -1
             Form1.Label3.Text = "メインファイルを作成しています。"
@@ -158,27 +160,28 @@ Module arieler01
                 sf = True
                 itmp = ""
             End If
+            ' Title, author, publisher, description, subjects and source are escaped for the XML files.
             If vl = "###TITLE###" Then
                 sl = itmp.Replace("###TITLE###", "")
-                iMword = sl
+                iMword = System.Security.SecurityElement.Escape(sl)
                 sf = True
                 itmp = ""
             End If
             If vl = "###CREAT###" Then
                 sl = itmp.Replace("###CREAT###", "")
-                iCreat = sl
+                iCreat = System.Security.SecurityElement.Escape(sl)
                 sf = True
                 itmp = ""
             End If
             If vl = "###PUBLI###" Then
                 sl = itmp.Replace("###PUBLI###", "")
-                iPubli = sl
+                iPubli = System.Security.SecurityElement.Escape(sl)
                 sf = True
                 itmp = ""
             End If
             If vl = "###DESCR###" Then
                 sl = itmp.Replace("###DESCR###", "")
-                iDescr = sl
+                iDescr = System.Security.SecurityElement.Escape(sl)
                 sf = True
                 itmp = ""
             End If
@@ -197,7 +200,7 @@ Module arieler01
             If vl = "###SUBJE###" Then
                 sl = itmp.Replace("###SUBJE###", "")
                 ReDim Preserve subje(UBound(subje) + 1)
-                subje(UBound(subje)) = sl
+                subje(UBound(subje)) = System.Security.SecurityElement.Escape(sl)
                 sf = True
                 itmp = ""
             End If
@@ -224,7 +227,7 @@ Module arieler01
             End If
             If vl = "###CONTA###" Then
                 sl = itmp.Replace("###CONTA###", "")
-                iConta = sl
+                iConta = System.Security.SecurityElement.Escape(sl)
                 sf = True
                 itmp = ""
             End If
@@ -376,6 +379,11 @@ Module arieler01
             End If
             bk1 = False
         End While
+        Catch
+            sr.Close()
+            sw.Close()
+            Throw
+        End Try
         ' Closes a paragraph still open at the end of input so the body closes properly.
         If popen = True Then
             sw.WriteLine("</p>")
@@ -692,6 +700,7 @@ Module arieler01
         Using zip1 As Ionic.Zip.ZipFile = New Ionic.Zip.ZipFile()
             iTword = Form1.TextBox2.Text
             zip1.AlternateEncoding = System.Text.Encoding.GetEncoding("shift_jis")
+            zip1.AlternateEncodingUsage = Ionic.Zip.ZipOption.AsNecessary
             ' The mimetype entry must come first in the archive and be stored uncompressed. It is
             ' therefore added before the folders while CompressionLevel is None, and compression
             ' is raised only afterwards.

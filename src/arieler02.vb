@@ -107,6 +107,8 @@ Public Sub DoVersion2()
     ' メインファイル作成
     Dim srd As StreamReader = New StreamReader(sPath, Encoding.GetEncoding("UTF-8"))
     Dim imgFlg As Boolean = False
+    ' A copy that fails throws: the manuscript and main.xhtml are closed first.
+    Try
     Do While srd.Peek() > -1
         Form1.Label3.Text = "メインファイルを作成しています。"
         Application.DoEvents()
@@ -136,27 +138,28 @@ Public Sub DoVersion2()
             wFlag = True
             rStr = ""
         End If
+        ' Title, author, publisher, description, subjects and source are escaped for the XML files.
         If hStr = "###TITLE###" Then
             tStr = rStr.Replace("###TITLE###", "")
-            wTitle = tStr
+            wTitle = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
         If hStr = "###CREAT###" Then
             tStr = rStr.Replace("###CREAT###", "")
-            wCreate = tStr
+            wCreate = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
         If hStr = "###PUBLI###" Then
             tStr = rStr.Replace("###PUBLI###", "")
-            pubSost = tStr
+            pubSost = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
         If hStr = "###DESCR###" Then
             tStr = rStr.Replace("###DESCR###", "")
-            pairDes = tStr
+            pairDes = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
@@ -175,7 +178,7 @@ Public Sub DoVersion2()
         If hStr = "###SUBJE###" Then
             tStr = rStr.Replace("###SUBJE###", "")
             ReDim Preserve subj(UBound(subj) + 1)
-            subj(UBound(subj)) = tStr
+            subj(UBound(subj)) = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
@@ -206,7 +209,7 @@ Public Sub DoVersion2()
         End If
         If hStr = "###CONTA###" Then
             tStr = rStr.Replace("###CONTA###", "")
-            pairIla = tStr
+            pairIla = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
@@ -377,6 +380,11 @@ Public Sub DoVersion2()
         End If
         flg = False
     Loop
+    Catch
+        srd.Close()
+        st.Close()
+        Throw
+    End Try
     If tagCP Then
         st.WriteLine("</p>")
         tagCP = False
@@ -687,6 +695,7 @@ Public Sub DoVersion2()
         savePath = Form1.TextBox2.Text
 
         zip.AlternateEncoding = Encoding.GetEncoding("shift_jis")
+        zip.AlternateEncodingUsage = ZipOption.AsNecessary
 
         ' EPUB readers expect mimetype to be the first entry and stored uncompressed, so it is
         ' added alone before the compression level is raised for the rest.

@@ -136,19 +136,20 @@ Module arieler03
                 ' one. A repeated tag overwrites the earlier value, except SUBJE, which
                 ' accumulates.
                 sVal = sStr.Replace("###TITLE###", "")
-                sTitle = sVal
+                ' Title, author, publisher, description and subjects are escaped for the XML files.
+                sTitle = System.Security.SecurityElement.Escape(sVal)
             End If
             If sObj = "###CREAT###" Then
                 sVal = sStr.Replace("###CREAT###", "")
-                sAuthor = sVal
+                sAuthor = System.Security.SecurityElement.Escape(sVal)
             End If
             If sObj = "###PUBLI###" Then
                 sVal = sStr.Replace("###PUBLI###", "")
-                sDate = sVal
+                sDate = System.Security.SecurityElement.Escape(sVal)
             End If
             If sObj = "###DESCR###" Then
                 sVal = sStr.Replace("###DESCR###", "")
-                sContent = sVal
+                sContent = System.Security.SecurityElement.Escape(sVal)
             End If
             If sObj = "###ORIDA###" Then
                 sVal = sStr.Replace("###ORIDA###", "")
@@ -160,7 +161,7 @@ Module arieler03
             End If
             If sObj = "###SUBJE###" Then
                 sVal = sStr.Replace("###SUBJE###", "")
-                aSubject(UBound(aSubject)) = sVal
+                aSubject(UBound(aSubject)) = System.Security.SecurityElement.Escape(sVal)
                 ReDim Preserve aSubject(UBound(aSubject) + 1)
             End If
             If sObj = "###COVER###" Then
@@ -240,24 +241,30 @@ Module arieler03
                 swOut.WriteLine("div { margin: 0pt; padding: 0pt; width:100%; height:100%;}")
                 swOut.WriteLine("img.sgc {height: 100%}")
                 swOut.WriteLine("</style>")
-                GetImageSize(imgW, imgH, sWork)
-                ' Fixed-layout pages take their viewport from the pixel size of their own image.
-                swOut.WriteLine("<meta name=""viewport"" content=""width=" & imgW.ToString & ", height=" & imgH.ToString & """ />")
-                swOut.WriteLine("</head>")
-                swOut.WriteLine("<body>")
-                swOut.WriteLine("<div>")
-                swOut.WriteLine("<img src=""images/page" & fl_v1 & System.IO.Path.GetExtension(sWork) & """ />")
-                swOut.WriteLine("</div>")
-                swOut.WriteLine("</body>")
-                swOut.WriteLine("</html>")
+                ' A file that cannot be read or copied throws: the page is closed first.
+                Try
+                    GetImageSize(imgW, imgH, sWork)
+                    ' Fixed-layout pages take their viewport from the pixel size of their own image.
+                    swOut.WriteLine("<meta name=""viewport"" content=""width=" & imgW.ToString & ", height=" & imgH.ToString & """ />")
+                    swOut.WriteLine("</head>")
+                    swOut.WriteLine("<body>")
+                    swOut.WriteLine("<div>")
+                    swOut.WriteLine("<img src=""images/page" & fl_v1 & System.IO.Path.GetExtension(sWork) & """ />")
+                    swOut.WriteLine("</div>")
+                    swOut.WriteLine("</body>")
+                    swOut.WriteLine("</html>")
 
-                Form1.Label3.Text = System.IO.Path.GetFileName(sWork) & "をコピーしています。"
-                System.Windows.Forms.Application.DoEvents()
+                    Form1.Label3.Text = System.IO.Path.GetFileName(sWork) & "をコピーしています。"
+                    System.Windows.Forms.Application.DoEvents()
 
-                ' The image is renamed to match its page but keeps its original extension, which
-                ' the img src above also uses.
-                dFile = mPathIm & "page" & fl_v1 & System.IO.Path.GetExtension(sWork)
-                System.IO.File.Copy(sWork, dFile, True)
+                    ' The image is renamed to match its page but keeps its original extension, which
+                    ' the img src above also uses.
+                    dFile = mPathIm & "page" & fl_v1 & System.IO.Path.GetExtension(sWork)
+                    System.IO.File.Copy(sWork, dFile, True)
+                Catch
+                    swOut.Close()
+                    Throw
+                End Try
                 Dim gs As Integer = UBound(aFile)
                 aFile(gs) = System.IO.Path.GetFileName(dFile)
                 ReDim Preserve aFile(UBound(aFile) + 1)
@@ -294,7 +301,13 @@ Module arieler03
         End If
         sWork = dPath & sCover
 
-        GetImageSize(imgW, imgH, sWork)
+        ' A cover that cannot be read throws: the cover page is closed first.
+        Try
+            GetImageSize(imgW, imgH, sWork)
+        Catch
+            swOut.Close()
+            Throw
+        End Try
         swOut.WriteLine("<meta name=""viewport"" content=""width=" & imgW.ToString & ", height=" & imgH.ToString & """ />")
         swOut.WriteLine("</head>")
         swOut.WriteLine("<body>")

@@ -133,19 +133,20 @@ Module arieler04
                 ' Replace removes the tag wherever it appears in the line, not only at the start.
                 ' If a tag appears on more than one line, the last value wins.
                 sData = ImageFile.Replace("###TITLE###", "")
-                sError = sData
+                ' Title, author, publisher, description and subjects are escaped for the XML files.
+                sError = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###CREAT###" Then 'クリエーター
                 sData = ImageFile.Replace("###CREAT###", "")
-                coData = sData
+                coData = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###PUBLI###" Then '出版社名
                 sData = ImageFile.Replace("###PUBLI###", "")
-                BokID = sData
+                BokID = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###DESCR###" Then '説明
                 sData = ImageFile.Replace("###DESCR###", "")
-                UyStr = sData
+                UyStr = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###ORIDA###" Then '作成日
                 sData = ImageFile.Replace("###ORIDA###", "")
@@ -159,7 +160,7 @@ Module arieler04
                 sData = ImageFile.Replace("###SUBJE###", "")
                 ' Keywords accumulate from keys(1) on. Each one is stored, then the array grows by
                 ' one spare slot.
-                keys(UBound(keys)) = sData
+                keys(UBound(keys)) = System.Security.SecurityElement.Escape(sData)
                 ReDim Preserve keys(UBound(keys) + 1)
             End If
 
@@ -247,25 +248,31 @@ Module arieler04
                 xOUT.WriteLine("img.sgc {height: 100%}")
                 xOUT.WriteLine("</style>")
 
-                ' The viewport takes the Width and Height set here, so each fixed-layout page is
-                ' sized to its own image.
-                GetImageSize(Width, Height, sPath)
+                ' A file that cannot be read or copied throws: the page is closed first.
+                Try
+                    ' The viewport takes the Width and Height set here, so each fixed-layout page is
+                    ' sized to its own image.
+                    GetImageSize(Width, Height, sPath)
 
-                xOUT.WriteLine("<meta name=" + Chr(34) + "viewport" + Chr(34) + " content=" + Chr(34) + "width=" + Width.ToString + ", height=" + Height.ToString + Chr(34) + " />")
-                xOUT.WriteLine("</head>")
-                xOUT.WriteLine("<body>")
-                xOUT.WriteLine("<div>")
-                ' The image link uses the same padded number and the source file's own extension,
-                ' matching the copy made below.
-                xOUT.WriteLine("<img src=" + Chr(34) + "images/page" + Mystr + System.IO.Path.GetExtension(sPath) + Chr(34) + " />")
-                xOUT.WriteLine("</div>")
-                xOUT.WriteLine("</body>")
-                xOUT.WriteLine("</html>")
+                    xOUT.WriteLine("<meta name=" + Chr(34) + "viewport" + Chr(34) + " content=" + Chr(34) + "width=" + Width.ToString + ", height=" + Height.ToString + Chr(34) + " />")
+                    xOUT.WriteLine("</head>")
+                    xOUT.WriteLine("<body>")
+                    xOUT.WriteLine("<div>")
+                    ' The image link uses the same padded number and the source file's own extension,
+                    ' matching the copy made below.
+                    xOUT.WriteLine("<img src=" + Chr(34) + "images/page" + Mystr + System.IO.Path.GetExtension(sPath) + Chr(34) + " />")
+                    xOUT.WriteLine("</div>")
+                    xOUT.WriteLine("</body>")
+                    xOUT.WriteLine("</html>")
 
-                Form1.Label3.Text = System.IO.Path.GetFileName(sPath) + "をコピーしています。"
-                System.Windows.Forms.Application.DoEvents()
-                MnfNo = ImagesDir + "page" + Mystr + System.IO.Path.GetExtension(sPath)
-                System.IO.File.Copy(sPath, MnfNo, True)
+                    Form1.Label3.Text = System.IO.Path.GetFileName(sPath) + "をコピーしています。"
+                    System.Windows.Forms.Application.DoEvents()
+                    MnfNo = ImagesDir + "page" + Mystr + System.IO.Path.GetExtension(sPath)
+                    System.IO.File.Copy(sPath, MnfNo, True)
+                Catch
+                    xOUT.Close()
+                    Throw
+                End Try
 
                 spNo = UBound(SCodes)
                 SCodes(spNo) = System.IO.Path.GetFileName(MnfNo)
@@ -303,7 +310,13 @@ Module arieler04
 
         ' MnFile is a name relative to the info file's folder.
         ImageFile = FindText + MnFile
-        GetImageSize(Width, Height, ImageFile)
+        ' A cover that cannot be read throws: the cover page is closed first.
+        Try
+            GetImageSize(Width, Height, ImageFile)
+        Catch
+            xOUT.Close()
+            Throw
+        End Try
 
         xOUT.WriteLine("<meta name=" + Chr(34) + "viewport" + Chr(34) + " content=" + Chr(34) + "width=" + Width.ToString + ", height=" + Height.ToString + Chr(34) + " />")
         xOUT.WriteLine("</head>")

@@ -36,7 +36,7 @@ Public Class FormTests
     End Function
 
     Private Shared Function Entry(ByVal epub As String, ByVal name As String) As String
-        Using zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(epub)
+        Using zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(epub, New Ionic.Zip.ReadOptions With {.Encoding = System.Text.Encoding.GetEncoding("shift_jis")})
             If Not zip.ContainsEntry(name) Then Return Nothing
             Using sr As New StreamReader(zip(name).OpenReader(), System.Text.Encoding.UTF8)
                 Return sr.ReadToEnd()
@@ -59,11 +59,11 @@ Public Class FormTests
     Public Sub Button1MakesHorizontalBook()
         Dim d As String = NewFolder()
         Picture(Path.Combine(d, "cover.png"), 60, 80)
-        Picture(Path.Combine(d, "fig.jpg"), 30, 20)
+        Picture(Path.Combine(d, "挿絵.jpg"), 30, 20)
         Dim epub As String = Path.Combine(d, "out.epub")
         Dim label As String = Convert(Path.Combine(d, "book.txt"), String.Join(vbLf,
-            "###ARIEL###", "###TITLE###試しの本", "###SUBJE###小説", "###SUBJE###短編", "###COVER###cover.png",
-            "###MWORD###もくじ", "###TWORD###表紙へ", "###CHAPT###第一章", "本文", "###IMGWF###fig.jpg",
+            "###ARIEL###", "###TITLE###試しの本", "###CREAT###A&B<C>", "###SUBJE###小説", "###SUBJE###短編", "###COVER###cover.png",
+            "###MWORD###もくじ", "###TWORD###表紙へ", "###CHAPT###第一章", "本文", "###IMGWF###挿絵.jpg",
             "###CHAPT###第二章", "本文二"), 1, epub)
         Assert.Equal("作成が完了しました。", label)
 
@@ -79,10 +79,14 @@ Public Class FormTests
         Assert.Contains("<a href=""main.xhtml#chapt2"">第二章</a>", nav)
         Assert.Contains("<content src=""main.xhtml#chapt2"" />", Entry(epub, "PRILEFEN/toc.ncx"))
         Assert.NotNull(Entry(epub, "PRILEFEN/images/cover.png"))
-        Assert.NotNull(Entry(epub, "PRILEFEN/images/fig.jpg"))
+        Assert.NotNull(Entry(epub, "PRILEFEN/images/挿絵.jpg"))
         Dim opf As String = Entry(epub, "PRILEFEN/bravotec.opf")
+        System.Xml.Linq.XDocument.Parse(opf)
+        Assert.Contains("<dc:creator>A&amp;B&lt;C&gt;</dc:creator>", opf)
+        System.Xml.Linq.XDocument.Parse(Entry(epub, "PRILEFEN/title.xhtml"))
+        System.Xml.Linq.XDocument.Parse(Entry(epub, "PRILEFEN/toc.ncx"))
         Assert.Matches("href=""images/cover.png""\s+properties=""cover-image""\s+media-type=""image/png""", opf)
-        Assert.Matches("href=""images/fig.jpg""\s+media-type=""image/jpeg""", opf)
+        Assert.Matches("href=""images/挿絵.jpg""\s+media-type=""image/jpeg""", opf)
         Assert.Contains("<dc:subject>小説</dc:subject>", opf)
         Assert.Contains("<dc:subject>短編</dc:subject>", opf)
     End Sub
@@ -100,11 +104,26 @@ Public Class FormTests
     Public Sub Button2MakesVerticalBook()
         Dim d As String = NewFolder()
         Dim epub As String = Path.Combine(d, "out.epub")
-        Dim label As String = Convert(Path.Combine(d, "book.txt"), "###ARIEL###" & vbLf & "###CHAPT###一" & vbLf & "本文", 2, epub)
+        Picture(Path.Combine(d, "挿絵.png"), 10, 10)
+        Dim label As String = Convert(Path.Combine(d, "book.txt"), String.Join(vbLf,
+            "###ARIEL###", "###TITLE###上&下", "###CHAPT###一", "本文", "###IMGLE###挿絵.png"), 2, epub)
         Assert.Equal("作成が完了しました。", label)
         Assert.Contains("full-path=""PRILEFEN/mcyof.opf""", Entry(epub, "META-INF/container.xml"))
-        Assert.Contains("<spine toc=""ncx"" page-progression-direction=""rtl"">", Entry(epub, "PRILEFEN/mcyof.opf"))
+        Dim opf As String = Entry(epub, "PRILEFEN/mcyof.opf")
+        System.Xml.Linq.XDocument.Parse(opf)
+        Assert.Contains("<dc:title>上&amp;下</dc:title>", opf)
+        Assert.Contains("<spine toc=""ncx"" page-progression-direction=""rtl"">", opf)
+        Assert.NotNull(Entry(epub, "PRILEFEN/images/挿絵.png"))
         Assert.Contains("writing-mode: vertical-rl;", Entry(epub, "PRILEFEN/css/prilefen.css"))
+    End Sub
+
+    <Fact>
+    Public Sub Button2ReleasesTheFilesWhenAnImageIsMissing()
+        Dim d As String = NewFolder()
+        Dim book As String = Path.Combine(d, "book.txt")
+        Dim epub As String = Path.Combine(d, "out.epub")
+        Assert.ThrowsAny(Of IOException)(Function() Convert(book, "###ARIEL###" & vbLf & "###IMGLE###ない.png", 2, epub))
+        Assert.Equal("作成が完了しました。", Convert(book, "###ARIEL###" & vbLf & "本文", 2, epub))
     End Sub
 
     <Fact>
@@ -129,7 +148,7 @@ Public Class FormTests
         System.IO.File.WriteAllText(Path.Combine(bookDir, "c.txt"), "not a picture")
         Dim epub As String = Path.Combine(d, "out.epub")
         label = Convert(Path.Combine(bookDir, "book.txt"), String.Join(vbLf,
-            "###ARIEL###", "###TITLE###絵本", "###COVER###cover.png", "###MWORD###もくじ", "###PWORD###ページ"), button, epub)
+            "###ARIEL###", "###TITLE###絵&本", "###COVER###cover.png", "###MWORD###もくじ", "###PWORD###ページ"), button, epub)
         Return epub
     End Function
 
@@ -142,7 +161,10 @@ Public Class FormTests
         Assert.Contains("content=""width=200, height=300""", Entry(epub, "PRILEFEN/titlepage.xhtml"))
         Assert.NotNull(Entry(epub, "PRILEFEN/images/cover.png"))
         Assert.Contains("<a href=""page0003.xhtml"">ページ0003</a>", Entry(epub, "PRILEFEN/nav.xhtml"))
-        Assert.Contains("<title>絵本 ページ2</title>", Entry(epub, "PRILEFEN/page0002.xhtml"))
+        Assert.Contains("<title>絵&amp;本 ページ2</title>", Entry(epub, "PRILEFEN/page0002.xhtml"))
+        Dim opf As String = Entry(epub, "PRILEFEN/mcyof.opf")
+        System.Xml.Linq.XDocument.Parse(opf)
+        Assert.Contains("<dc:title>絵&amp;本</dc:title>", opf)
     End Sub
 
     <Fact>
