@@ -12,8 +12,8 @@ Module arieler01
         Dim imglnk() As String
         Dim subje() As String
         Dim iuid As String
-        Dim iMword As String
-        Dim iTword As String
+        Dim iTitle As String
+        Dim epubpath As String
         Dim iCreat As String
         Dim iPubli As String
         Dim iDescr As String
@@ -39,7 +39,7 @@ Module arieler01
         ReDim subje(1)
         ReDim chpt(1)
         ReDim imglnk(1)
-        iMword = ""
+        iTitle = ""
         iCreat = ""
         iOriDa = ""
         iConta = ""
@@ -163,7 +163,7 @@ Module arieler01
             ' Title, author, publisher, description, subjects and source are escaped for the XML files.
             If vl = "###TITLE###" Then
                 sl = itmp.Replace("###TITLE###", "")
-                iMword = System.Security.SecurityElement.Escape(sl)
+                iTitle = System.Security.SecurityElement.Escape(sl)
                 sf = True
                 itmp = ""
             End If
@@ -418,7 +418,7 @@ Module arieler01
         sw.WriteLine("  </head>")
         sw.WriteLine("  <body>")
         sw.WriteLine("    <div class=""body"">")
-        sw.WriteLine("      <h1>" & iMword & "</h1>")
+        sw.WriteLine("      <h1>" & iTitle & "</h1>")
         sw.WriteLine("      <h3>" & iCreat & "</h3>")
         sw.WriteLine("    </div>")
         sw.WriteLine("    <b>Published:</b> " & iOriDa & "<br />")
@@ -483,14 +483,14 @@ Module arieler01
         ' file, and the two must match. It includes the current time with colons removed (e.g.
         ' "12:34:56" becomes "123456"), so every build gets a new identifier. Its date part
         ' follows the machine's culture settings.
-        iuid = iCreat & iPubli & iMword & CStr(Now).Replace(":", "")
+        iuid = iCreat & iPubli & iTitle & CStr(Now).Replace(":", "")
         sw.WriteLine("<meta name=""dtb:uid"" content=""" & iuid & """ />")
         sw.WriteLine("<meta name=""dtb:depth"" content=""2"" />")
         sw.WriteLine("<meta name=""dtb:totalPageCount"" content=""0"" />")
         sw.WriteLine("<meta name=""dtb:maxPageNumber"" content=""0"" />")
         sw.WriteLine("</head>")
         sw.WriteLine("<docTitle>")
-        sw.WriteLine("<text>" & iMword & "</text>")
+        sw.WriteLine("<text>" & iTitle & "</text>")
         sw.WriteLine("</docTitle>")
         sw.WriteLine("<navMap>")
         '章
@@ -515,7 +515,7 @@ Module arieler01
         sw.WriteLine("<!DOCTYPE html>")
         sw.WriteLine("<html xmlns=""http://www.w3.org/1999/xhtml"" xml:lang=""en"">")
         sw.WriteLine("<head>")
-        sw.WriteLine("<title>" & iMword & "</title>")
+        sw.WriteLine("<title>" & iTitle & "</title>")
         sw.WriteLine("<style type=""text/css"">")
         sw.WriteLine("@page {padding: 0pt; margin:0pt}")
         sw.WriteLine("body { text-align: center; padding:0pt; margin: 0pt; }")
@@ -540,7 +540,7 @@ Module arieler01
         sw.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" ?>")
         sw.WriteLine("<package version=""3.0"" unique-identifier=""BookID"" xmlns=""http://www.idpf.org/2007/opf"">")
         sw.WriteLine("  <metadata xmlns:dc=""http://purl.org/dc/elements/1.1/"" xmlns:opf=""http://www.idpf.org/2007/opf"">")
-        sw.WriteLine("    <dc:title>" & iMword & "</dc:title>")
+        sw.WriteLine("    <dc:title>" & iTitle & "</dc:title>")
         sw.WriteLine("    <dc:language>ja</dc:language>")
         sw.WriteLine("    <dc:creator>" & iCreat & "</dc:creator>")
         sw.WriteLine("    <dc:publisher>" & iPubli & "</dc:publisher>")
@@ -698,7 +698,7 @@ Module arieler01
         Form1.Label3.Text = "EPUBファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
         Using zip1 As Ionic.Zip.ZipFile = New Ionic.Zip.ZipFile()
-            iTword = Form1.TextBox2.Text
+            epubpath = Form1.TextBox2.Text
             zip1.AlternateEncoding = System.Text.Encoding.GetEncoding("shift_jis")
             zip1.AlternateEncodingUsage = Ionic.Zip.ZipOption.AsNecessary
             ' The mimetype entry must come first in the archive and be stored uncompressed. It is
@@ -719,7 +719,7 @@ Module arieler01
             zip1.AddDirectory(stwpath, "PRILEFEN")
             stwpath = workP & "META-INF"
             zip1.AddDirectory(stwpath, "META-INF")
-            zip1.Save(iTword)
+            zip1.Save(epubpath)
         End Using
         ' The work folder is removed only after the archive is saved. If an earlier step throws,
         ' the folder remains until the next run.
