@@ -36,11 +36,11 @@ Public Sub DoVersion2()
     Dim wTitle As String = ""
     Dim wCreate As String = ""
     Dim pubOPS As String = ""
-    Dim pubNumb As String = ""
-    Dim pubSost As String = ""
-    Dim priPubA As String = ""
-    Dim pairDes As String = ""
-    Dim pairIla As String = ""
+    Dim wCover As String = ""
+    Dim wPublisher As String = ""
+    Dim wDate As String = ""
+    Dim wDescription As String = ""
+    Dim wSource As String = ""
 
     Form1.Label3.Text = "起動パスを取得しています。"
     ' DoEvents lets the form repaint the status label while this long method runs on the UI
@@ -153,19 +153,19 @@ Public Sub DoVersion2()
         End If
         If hStr = "###PUBLI###" Then
             tStr = rStr.Replace("###PUBLI###", "")
-            pubSost = System.Security.SecurityElement.Escape(tStr)
+            wPublisher = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
         If hStr = "###DESCR###" Then
             tStr = rStr.Replace("###DESCR###", "")
-            pairDes = System.Security.SecurityElement.Escape(tStr)
+            wDescription = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
         If hStr = "###ORIDA###" Then
             tStr = rStr.Replace("###ORIDA###", "")
-            priPubA = tStr
+            wDate = tStr
             wFlag = True
             rStr = ""
         End If
@@ -186,7 +186,7 @@ Public Sub DoVersion2()
             Form1.Label3.Text = "表紙画像をコピーしています。"
             Application.DoEvents()
             tStr = rStr.Replace("###COVER###", "")
-            pubNumb = tStr
+            wCover = tStr
             sStr = System.IO.Path.GetDirectoryName(sPath)
             If sRight(sStr, 1) <> "\" Then
                 sStr = sStr & "\"
@@ -209,7 +209,7 @@ Public Sub DoVersion2()
         End If
         If hStr = "###CONTA###" Then
             tStr = rStr.Replace("###CONTA###", "")
-            pairIla = System.Security.SecurityElement.Escape(tStr)
+            wSource = System.Security.SecurityElement.Escape(tStr)
             wFlag = True
             rStr = ""
         End If
@@ -421,7 +421,7 @@ Public Sub DoVersion2()
     st.WriteLine("      <h1>" & wTitle & "</h1>")
     st.WriteLine("      <h3>" & wCreate & "</h3>")
     st.WriteLine("    </div>")
-    st.WriteLine("    <b>Published:</b> " & priPubA & "<br />")
+    st.WriteLine("    <b>Published:</b> " & wDate & "<br />")
     st.WriteLine("    <b>Type(s):</b> ")
     ' Every subject but the last gets a trailing comma. With no subjects, UBound is 1 and the
     ' unset slot 1 is written, which leaves the list empty.
@@ -430,7 +430,7 @@ Public Sub DoVersion2()
     Next
     st.WriteLine(subj(UBound(subj)))
     st.WriteLine("<br />")
-    st.WriteLine("    <b>Source:</b> " & pairIla)
+    st.WriteLine("    <b>Source:</b> " & wSource)
     st.WriteLine("  </body>")
     st.WriteLine("</html>")
     st.Close()
@@ -478,7 +478,7 @@ Public Sub DoVersion2()
     ' pubId is built once here and reused as the package identifier in mcyof.opf, so this step
     ' must come before the package file. The current time, with colons removed, makes each run's
     ' identifier differ even for the same book. Its exact form follows the system's date format.
-    pubId = wCreate & pubSost & wTitle & CStr(Now()).Replace(":", "")
+    pubId = wCreate & wPublisher & wTitle & CStr(Now()).Replace(":", "")
     st.WriteLine("<meta name=""dtb:uid"" content=""" & pubId & """ />")
     st.WriteLine("<meta name=""dtb:depth"" content=""2"" />")
     st.WriteLine("<meta name=""dtb:totalPageCount"" content=""0"" />")
@@ -518,7 +518,7 @@ Public Sub DoVersion2()
     st.WriteLine("</head>")
     st.WriteLine("<body>")
     st.WriteLine("<div>")
-    st.WriteLine("<img class=""sgc"" src=""images/" & pubNumb & """ />")
+    st.WriteLine("<img class=""sgc"" src=""images/" & wCover & """ />")
     st.WriteLine("</div>")
     st.WriteLine("</body>")
     st.WriteLine("</html>")
@@ -536,15 +536,15 @@ Public Sub DoVersion2()
     st.WriteLine("    <dc:title>" & wTitle & "</dc:title>")
     st.WriteLine("    <dc:language>ja</dc:language>")
     st.WriteLine("    <dc:creator>" & wCreate & "</dc:creator>")
-    st.WriteLine("    <dc:publisher>" & pubSost & "</dc:publisher>")
-    st.WriteLine("    <dc:description>" & pairDes & "</dc:description>")
+    st.WriteLine("    <dc:publisher>" & wPublisher & "</dc:publisher>")
+    st.WriteLine("    <dc:description>" & wDescription & "</dc:description>")
     st.WriteLine("    <dc:identifier id=""BookID"">" & pubId & "</dc:identifier>")
-    st.WriteLine("    <dc:date>" & priPubA & "</dc:date>")
+    st.WriteLine("    <dc:date>" & wDate & "</dc:date>")
     st.WriteLine("    <meta property=""dcterms:modified"">" & pubOPS & "</meta>")
     For i = 2 To UBound(subj)
         st.WriteLine("<dc:subject>" & subj(i) & "</dc:subject>")
     Next
-    st.WriteLine("    <meta content=""" & pubNumb & """ name=""cover"" />")
+    st.WriteLine("    <meta content=""" & wCover & """ name=""cover"" />")
     st.WriteLine("  </metadata>")
     st.WriteLine("  <manifest>")
     st.WriteLine("    <item id=""nav""")
@@ -567,10 +567,10 @@ Public Sub DoVersion2()
     st.WriteLine("      href=""css/prilefen.css""")
     st.WriteLine("      media-type=""text/css"" />")
 
-    st.WriteLine("    <item id=""" & pubNumb & """")
-    st.WriteLine("      href=""images/" & pubNumb & """")
+    st.WriteLine("    <item id=""" & wCover & """")
+    st.WriteLine("      href=""images/" & wCover & """")
     st.WriteLine("      properties=""cover-image""")
-    tStr = GetFileExt(pubNumb)
+    tStr = GetFileExt(wCover)
     ' Only the upper-case extensions listed get a media type. Any other value leaves media-type
     ' empty.
     Select Case tStr
