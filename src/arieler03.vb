@@ -3,7 +3,7 @@ Module arieler03
     Public Sub DoVersion3()
 
         '****************************************************************************
-        '（A）ver3作成
+        'ver3作成
         '****************************************************************************
         Dim myPath As String
         Dim sFile As String
@@ -16,11 +16,11 @@ Module arieler03
         Dim aFile(1) As String
         Dim sTitle As String = ""
         Dim sAuthor As String = ""
-        Dim sDate As String = ""
+        Dim sPublisher As String = ""
         Dim sCover As String = ""
-        Dim sContainer As String = ""
-        Dim sContent As String = ""
-        Dim sModifiedDate As String = ""
+        Dim sSource As String = ""
+        Dim sDescription As String = ""
+        Dim sDate As String = ""
         Dim sOpsDate As String = ""
         Dim blError As Boolean = False
 
@@ -63,7 +63,7 @@ Module arieler03
         Form1.Label3.Text = "基本情報ファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
         ''****************************************************************************
-        '（B）基本情報ファイルのコピー　⇒mimetypeを作成
+        '基本情報ファイルのコピー　⇒mimetypeを作成
         ''****************************************************************************
         'mimetype
         sFile = mPath & "mimetype"
@@ -78,7 +78,7 @@ Module arieler03
         swOut = Nothing
 
         ''****************************************************************************
-        '（C）コンテナファイルのコピー　⇒META-INF/container.xmlを作成
+        'コンテナファイルのコピー　⇒META-INF/container.xmlを作成
         ''****************************************************************************
         Form1.Label3.Text = "コンテナファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
@@ -96,14 +96,14 @@ Module arieler03
         swOut = Nothing
 
         ''****************************************************************************
-        '（D）書籍データの展開　⇒PRILEFEN/mcyof.opf/*.xhtmlを作成　⇒（メタデータはmcyof.opfとしてMICHYOフォルダへ入れる）
+        '書籍データの展開　⇒PRILEFEN/mcyof.opf/*.xhtmlを作成　⇒（メタデータはmcyof.opfとしてMICHYOフォルダへ入れる）
         ''****************************************************************************
         Dim myData As String = Form1.TextBox1.Text
-        Dim swIn As System.IO.StreamReader
-        Dim flgFin As Boolean = True
+        Dim srIn As System.IO.StreamReader
+        Dim flgFirst As Boolean = True
 
         'テキストファイルをすべて読み込む
-        swIn = New System.IO.StreamReader(myData, System.Text.Encoding.GetEncoding("UTF-8"))
+        srIn = New System.IO.StreamReader(myData, System.Text.Encoding.GetEncoding("UTF-8"))
         Dim sObj As String           'STR OBJ
         Dim sStr As String           'STR DAT
         Dim sVal As String           'VAL
@@ -113,22 +113,22 @@ Module arieler03
         flgPar = False
 
         'ヘッダー部分
-        While swIn.Peek() > -1
+        While srIn.Peek() > -1
             Form1.Label3.Text = "書籍情報を解析しています。"
             System.Windows.Forms.Application.DoEvents()
             'テキストデーター読み込み
-            sStr = swIn.ReadLine()
+            sStr = srIn.ReadLine()
             flgParStr = False
 
             sObj = sLeft(sStr, 11)
             ' Only the first line is checked: it must start with the 11-character ###ARIEL### tag,
-            ' and after that flgFin is False. An empty file leaves the loop without any error.
-            If sObj <> "###ARIEL###" And flgFin = True Then
+            ' and after that flgFirst is False. An empty file leaves the loop without any error.
+            If sObj <> "###ARIEL###" And flgFirst = True Then
                 Form1.Label3.Text = "入力ファイルが正しくありません。"
                 blError = True
                 Exit While
             Else
-                If sObj = "###ARIEL###" Then flgFin = False
+                If sObj = "###ARIEL###" Then flgFirst = False
             End If
 
             If sObj = "###TITLE###" Then
@@ -145,15 +145,15 @@ Module arieler03
             End If
             If sObj = "###PUBLI###" Then
                 sVal = sStr.Replace("###PUBLI###", "")
-                sDate = System.Security.SecurityElement.Escape(sVal)
+                sPublisher = System.Security.SecurityElement.Escape(sVal)
             End If
             If sObj = "###DESCR###" Then
                 sVal = sStr.Replace("###DESCR###", "")
-                sContent = System.Security.SecurityElement.Escape(sVal)
+                sDescription = System.Security.SecurityElement.Escape(sVal)
             End If
             If sObj = "###ORIDA###" Then
                 sVal = sStr.Replace("###ORIDA###", "")
-                sModifiedDate = sVal
+                sDate = sVal
             End If
             If sObj = "###OPSDA###" Then
                 sVal = sStr.Replace("###OPSDA###", "")
@@ -170,7 +170,7 @@ Module arieler03
             End If
             If sObj = "###CONTA###" Then
                 sVal = sStr.Replace("###CONTA###", "")
-                sContainer = sVal
+                sSource = sVal
             End If
             If sObj = "###MWORD###" Then
                 flgParStr = True
@@ -185,8 +185,8 @@ Module arieler03
                 sStr = ""
             End If
         End While
-        swIn.Close()
-        swIn = Nothing
+        srIn.Close()
+        srIn = Nothing
 
         If blError = True Then
             ' The working folder is left as written so far; it is wiped at the start of the next
@@ -196,7 +196,7 @@ Module arieler03
 
 
         ''****************************************************************************
-        '（F）図版ファイルをコピーする　⇒PRILEFEN/images/*.jpg/gif/png　⇒必要ないかも
+        '図版ファイルをコピーする　⇒PRILEFEN/images/*.jpg/gif/png　⇒必要ないかも
         ''****************************************************************************
         Form1.Label3.Text = "ファイルの一覧を作成しています。"
         System.Windows.Forms.Application.DoEvents()
@@ -265,8 +265,7 @@ Module arieler03
                     swOut.Close()
                     Throw
                 End Try
-                Dim gs As Integer = UBound(aFile)
-                aFile(gs) = System.IO.Path.GetFileName(dFile)
+                aFile(UBound(aFile)) = System.IO.Path.GetFileName(dFile)
                 ReDim Preserve aFile(UBound(aFile) + 1)
 
                 System.Windows.Forms.Application.DoEvents()
@@ -331,7 +330,7 @@ Module arieler03
 
 
         ''****************************************************************************
-        '（I）ナビゲーション情報としてページリストを作成する　⇒PRILEFEN/nav.xhtmlを作成
+        'ナビゲーション情報としてページリストを作成する　⇒PRILEFEN/nav.xhtmlを作成
         ''****************************************************************************
         Form1.Label3.Text = "ナビファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
@@ -368,7 +367,7 @@ Module arieler03
         swOut = Nothing
 
         ''****************************************************************************
-        '（G）メタデータ（書籍の情報）を作成する　⇒PRILEFEN/mcyof.opfを作成　※opfは差し込み、（スパイン情報(HTML)）は自動メタデータに含まれる
+        'メタデータ（書籍の情報）を作成する　⇒PRILEFEN/mcyof.opfを作成　※opfは差し込み、（スパイン情報(HTML)）は自動メタデータに含まれる
         ''****************************************************************************
         'mcyof.opf
         'METAINFは作成済み
@@ -385,12 +384,12 @@ Module arieler03
         swOut.WriteLine("    <dc:title>" & sTitle & "</dc:title>")
         swOut.WriteLine("    <dc:language>ja</dc:language>")
         swOut.WriteLine("    <dc:creator>" & sAuthor & "</dc:creator>")
-        swOut.WriteLine("    <dc:publisher>" & sDate & "</dc:publisher>")
-        swOut.WriteLine("    <dc:description>" & sContent & "</dc:description>")
+        swOut.WriteLine("    <dc:publisher>" & sPublisher & "</dc:publisher>")
+        swOut.WriteLine("    <dc:description>" & sDescription & "</dc:description>")
         ' The identifier includes the current time with colons removed, so every build gets a
         ' different id. Its format depends on the machine's locale.
-        swOut.WriteLine("    <dc:identifier id=""BookID"">" & sAuthor & sDate & sTitle & CStr(Now).Replace(":", "") & "</dc:identifier>")
-        swOut.WriteLine("    <dc:date>" & sModifiedDate & "</dc:date>")
+        swOut.WriteLine("    <dc:identifier id=""BookID"">" & sAuthor & sPublisher & sTitle & CStr(Now).Replace(":", "") & "</dc:identifier>")
+        swOut.WriteLine("    <dc:date>" & sDate & "</dc:date>")
         swOut.WriteLine("    <meta property=""dcterms:modified"">" & sOpsDate & "</meta>")
         ' pre-paginated marks the whole book as fixed layout.
         swOut.WriteLine("    <meta property=""rendition:layout"">pre-paginated</meta>")
@@ -490,7 +489,7 @@ Module arieler03
         swOut.Close()
         swOut = Nothing
         ''****************************************************************************
-        '（H）すべてのファイルをEPUBファイルにパッケージングする
+        'すべてのファイルをEPUBファイルにパッケージングする
         'まず、mimetypeを無圧縮で比頭に収める
         'その後、metainfとmichyoを圧縮で中に入れる
         ''''''''''''''''''''''''''''''''''''
@@ -498,7 +497,7 @@ Module arieler03
         System.Windows.Forms.Application.DoEvents()
 
         Using zip1 As New Ionic.Zip.ZipFile
-            Dim aFile1 As String = Form1.TextBox2.Text
+            Dim sEpubFile As String = Form1.TextBox2.Text
             zip1.AlternateEncoding = System.Text.Encoding.GetEncoding("shift_jis")
             zip1.CompressionLevel = Ionic.Zlib.CompressionLevel.None
             zip1.EmitTimesInWindowsFormatWhenSaving = False
@@ -517,7 +516,7 @@ Module arieler03
             zip1.AddDirectory(sWork, "META-INF")
 
             '書庫に追加する
-            zip1.Save(aFile1)
+            zip1.Save(sEpubFile)
         End Using
 
         ' The work area is removed only after the zip has been saved from it.
