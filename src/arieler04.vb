@@ -1,28 +1,28 @@
 Module arieler04
 
     Sub DoVersion4()
-        Dim xHTMLdir As String
+        Dim CssDir As String
         Dim ImageFile As String
         Dim ImagesDir As String
-        Dim TmpDir, ConRoot, MmyaFmt As String
-        Dim FindText, str, sError As String
+        Dim TmpDir, ConRoot, DocDir As String
+        Dim FindText, sDate, sTitle As String
 
         Dim xINS As System.IO.StreamReader
         Dim xOUT As System.IO.StreamWriter
         Dim isHead, isWord As Boolean
-        Dim tag, ManHead As String
+        Dim tag, sModified As String
         Dim sData As String
         Dim Manifes() As String
         Dim SCodes() As String
 
-        Dim coData, BokID, MnFile, MnCont, keys() As String
+        Dim sCreator, sPublisher, sCover, MnCont, keys() As String
         Dim Height, Width As Integer
         Dim isErr As Boolean
 
         Dim dirs() As String
-        Dim fi_work1, Mystr, UyStr, MnfNo As String
-        Dim fi_no, tt, NxtPag, spNo As Integer
-        Dim ZipForge As Ionic.Zip.ZipFile
+        Dim fi_work1, Mystr, sDescription, DestFile As String
+        Dim fi_no, tt, NxtPag As Integer
+        Dim EpubZip As Ionic.Zip.ZipFile
 
         isErr = False
         ReDim Preserve keys(1)
@@ -31,14 +31,14 @@ Module arieler04
         ' is always an empty spare.
         ReDim Preserve SCodes(1)
 
-        sError = "" 'タイトル
-        coData = "" 'クリエーター
-        str = "" '作成日
+        sTitle = "" 'タイトル
+        sCreator = "" 'クリエーター
+        sDate = "" '作成日
         MnCont = ""
-        MnFile = ""
-        BokID = "" '出版社名
-        UyStr = "" '説明
-        ManHead = "" '更新日
+        sCover = ""
+        sPublisher = "" '出版社名
+        sDescription = "" '説明
+        sModified = "" '更新日
 
         ' DoEvents lets the label repaint while the long work runs on the UI thread.
         Form1.Label3.Text = "起動パスを取得しています。"
@@ -49,9 +49,9 @@ Module arieler04
         '一時作業フォルダの作成====================================================================
         TmpDir = path + "michyotmp\"
         ConRoot = TmpDir + "META-INF\"
-        MmyaFmt = TmpDir + "PRILEFEN\"
-        xHTMLdir = MmyaFmt + "css\"
-        ImagesDir = MmyaFmt + "images\"
+        DocDir = TmpDir + "PRILEFEN\"
+        CssDir = DocDir + "css\"
+        ImagesDir = DocDir + "images\"
 
         Form1.Label3.Text = "作業フォルダを作成しています。"
         System.Windows.Forms.Application.DoEvents()
@@ -62,7 +62,7 @@ Module arieler04
         End If
         System.IO.Directory.CreateDirectory(TmpDir)
         System.IO.Directory.CreateDirectory(ConRoot)
-        System.IO.Directory.CreateDirectory(MmyaFmt)
+        System.IO.Directory.CreateDirectory(DocDir)
         System.IO.Directory.CreateDirectory(ImagesDir)
 
         ' The tagdata values pubPword, pubMword and pubTword, used in the page titles and the nav
@@ -90,7 +90,7 @@ Module arieler04
         xOUT.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" ?>")
         xOUT.WriteLine("<container version=" + Chr(34) + "1.0" + Chr(34) + " xmlns=" + Chr(34) + "urn:oasis:names:tc:opendocument:xmlns:container" + Chr(34) + ">")
         xOUT.WriteLine("   <rootfiles>")
-        ' This path must match the MmyaFmt folder, the opf name used for the package file and the
+        ' This path must match the DocDir folder, the opf name used for the package file and the
         ' folder name added to the zip.
         xOUT.WriteLine("      <rootfile full-path=" + Chr(34) + "PRILEFEN/mcyof.opf" + Chr(34) + " media-type=" + Chr(34) + "application/oebps-package+xml" + Chr(34) + " />")
         xOUT.WriteLine("   </rootfiles>")
@@ -134,27 +134,27 @@ Module arieler04
                 ' If a tag appears on more than one line, the last value wins.
                 sData = ImageFile.Replace("###TITLE###", "")
                 ' Title, author, publisher, description and subjects are escaped for the XML files.
-                sError = System.Security.SecurityElement.Escape(sData)
+                sTitle = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###CREAT###" Then 'クリエーター
                 sData = ImageFile.Replace("###CREAT###", "")
-                coData = System.Security.SecurityElement.Escape(sData)
+                sCreator = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###PUBLI###" Then '出版社名
                 sData = ImageFile.Replace("###PUBLI###", "")
-                BokID = System.Security.SecurityElement.Escape(sData)
+                sPublisher = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###DESCR###" Then '説明
                 sData = ImageFile.Replace("###DESCR###", "")
-                UyStr = System.Security.SecurityElement.Escape(sData)
+                sDescription = System.Security.SecurityElement.Escape(sData)
             End If
             If tag = "###ORIDA###" Then '作成日
                 sData = ImageFile.Replace("###ORIDA###", "")
-                str = sData
+                sDate = sData
             End If
             If tag = "###OPSDA###" Then '更新日
                 sData = ImageFile.Replace("###OPSDA###", "")
-                ManHead = sData
+                sModified = sData
             End If
             If tag = "###SUBJE###" Then 'キーワード
                 sData = ImageFile.Replace("###SUBJE###", "")
@@ -167,7 +167,7 @@ Module arieler04
 
             If tag = "###COVER###" Then  'カバーファイル
                 sData = ImageFile.Replace("###COVER###", "")
-                MnFile = sData
+                sCover = sData
             End If
             If tag = "###CONTA###" Then  '目次ファイル
                 sData = ImageFile.Replace("###CONTA###", "")
@@ -211,7 +211,7 @@ Module arieler04
 
             sPath = System.IO.Path.GetFileName(fi_work1)
             strU1 = UCase(sPath)
-            strU2 = UCase(MnFile)
+            strU2 = UCase(sCover)
 
             sPath = dirs(fi_no)
             Mystr = IO.Path.GetFileName(sPath)
@@ -233,14 +233,14 @@ Module arieler04
                 ' above 9999 lose their leading digits.
                 Mystr = "0000" + NxtPag.ToString
                 Mystr = sRight(Mystr, 4)
-                ImageFile = MmyaFmt + "page" + Mystr + ".xhtml"
+                ImageFile = DocDir + "page" + Mystr + ".xhtml"
 
                 xOUT = New System.IO.StreamWriter(ImageFile, False, System.Text.Encoding.GetEncoding("utf-8"))
                 xOUT.WriteLine("<?xml version=" + Chr(34) + "1.0" + Chr(34) + " encoding=" + Chr(34) + "utf-8" + Chr(34) + " standalone=" + Chr(34) + "no" + Chr(34) + "?>")
                 xOUT.WriteLine("<!DOCTYPE html>")
                 xOUT.WriteLine("<html xmlns=" + Chr(34) + "http://www.w3.org/1999/xhtml" + Chr(34) + " xml:lang=" + Chr(34) + "en" + Chr(34) + ">")
                 xOUT.WriteLine("<head>")
-                xOUT.WriteLine("<title>" + sError + " " + tagdata.pubPword + NxtPag.ToString + "</title>")
+                xOUT.WriteLine("<title>" + sTitle + " " + tagdata.pubPword + NxtPag.ToString + "</title>")
                 xOUT.WriteLine("<style type=" + Chr(34) + "text/css" + Chr(34) + ">")
                 xOUT.WriteLine("@page {padding: 0pt; margin:0pt}")
                 xOUT.WriteLine("body { text-align: center; padding:0pt; margin: 0pt; }")
@@ -267,15 +267,14 @@ Module arieler04
 
                     Form1.Label3.Text = System.IO.Path.GetFileName(sPath) + "をコピーしています。"
                     System.Windows.Forms.Application.DoEvents()
-                    MnfNo = ImagesDir + "page" + Mystr + System.IO.Path.GetExtension(sPath)
-                    System.IO.File.Copy(sPath, MnfNo, True)
+                    DestFile = ImagesDir + "page" + Mystr + System.IO.Path.GetExtension(sPath)
+                    System.IO.File.Copy(sPath, DestFile, True)
                 Catch
                     xOUT.Close()
                     Throw
                 End Try
 
-                spNo = UBound(SCodes)
-                SCodes(spNo) = System.IO.Path.GetFileName(MnfNo)
+                SCodes(UBound(SCodes)) = System.IO.Path.GetFileName(DestFile)
                 ReDim Preserve SCodes(UBound(SCodes) + 1)
                 System.Windows.Forms.Application.DoEvents()
 
@@ -287,14 +286,14 @@ Module arieler04
         Form1.Label3.Text = "カバーファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
 
-        ImageFile = MmyaFmt + "titlepage.xhtml"
+        ImageFile = DocDir + "titlepage.xhtml"
         xOUT = New System.IO.StreamWriter(ImageFile, False, System.Text.Encoding.GetEncoding("utf-8"))
 
         xOUT.WriteLine("<?xml version=""1.0"" encoding=""utf-8"" standalone=""no""?>")
         xOUT.WriteLine("<!DOCTYPE html>")
         xOUT.WriteLine("<html xmlns=""http://www.w3.org/1999/xhtml"" xml:lang=""en"">")
         xOUT.WriteLine("<head>")
-        xOUT.WriteLine("<title>" + sError + "</title>")
+        xOUT.WriteLine("<title>" + sTitle + "</title>")
         xOUT.WriteLine("<style type=" + Chr(34) + "text/css" + Chr(34) + ">")
         xOUT.WriteLine("@page {padding: 0pt; margin:0pt}")
         xOUT.WriteLine("body { text-align: center; padding:0pt; margin: 0pt; }")
@@ -308,8 +307,8 @@ Module arieler04
         End If
 
 
-        ' MnFile is a name relative to the info file's folder.
-        ImageFile = FindText + MnFile
+        ' sCover is a name relative to the info file's folder.
+        ImageFile = FindText + sCover
         ' A cover that cannot be read throws: the cover page is closed first.
         Try
             GetImageSize(Width, Height, ImageFile)
@@ -334,18 +333,18 @@ Module arieler04
         System.Windows.Forms.Application.DoEvents()
         ' ImageFile still holds the source cover path here. The copy is renamed to cover plus the
         ' original extension.
-        MnfNo = ImagesDir + "cover" + System.IO.Path.GetExtension(ImageFile)
-        System.IO.File.Copy(ImageFile, MnfNo, True)
+        DestFile = ImagesDir + "cover" + System.IO.Path.GetExtension(ImageFile)
+        System.IO.File.Copy(ImageFile, DestFile, True)
 
-        ' From here on MnFile is the renamed file, for example cover.jpg. It serves as the
+        ' From here on sCover is the renamed file, for example cover.jpg. It serves as the
         ' manifest id and the cover meta content.
-        MnFile = "cover" + System.IO.Path.GetExtension(ImageFile)
+        sCover = "cover" + System.IO.Path.GetExtension(ImageFile)
 
         'ナビファイルの作成=======================================================================
         Form1.Label3.Text = "ナビファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
 
-        ImageFile = MmyaFmt + "nav.xhtml"
+        ImageFile = DocDir + "nav.xhtml"
         xOUT = New System.IO.StreamWriter(ImageFile, False, System.Text.Encoding.GetEncoding("utf-8"))
 
         xOUT.WriteLine("<?xml version=" + Chr(34) + "1.0" + Chr(34) + " encoding=" + Chr(34) + "utf-8" + Chr(34) + "?>")
@@ -389,23 +388,23 @@ Module arieler04
         Form1.Label3.Text = "オプションファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
 
-        ImageFile = MmyaFmt + "mcyof.opf"
+        ImageFile = DocDir + "mcyof.opf"
         xOUT = New System.IO.StreamWriter(ImageFile, False, System.Text.Encoding.GetEncoding("utf-8"))
 
         xOUT.WriteLine("<?xml version=" + Chr(34) + "1.0" + Chr(34) + " encoding=" + Chr(34) + "UTF-8" + Chr(34) + " ?>")
         xOUT.WriteLine("<package version=" + Chr(34) + "3.0" + Chr(34) + " unique-identifier=" + Chr(34) + "BookID" + Chr(34) + " xmlns=" + Chr(34) + "http://www.idpf.org/2007/opf" + Chr(34))
         xOUT.WriteLine("  prefix=" + Chr(34) + "rendition: http://www.idpf.org/vocab/rendition/#" + Chr(34) + ">")
         xOUT.WriteLine("  <metadata xmlns:dc=" + Chr(34) + "http://purl.org/dc/elements/1.1/" + Chr(34) + " xmlns:opf=" + Chr(34) + "http://www.idpf.org/2007/opf" + Chr(34) + ">")
-        xOUT.WriteLine("    <dc:title>" + sError + "</dc:title>")
+        xOUT.WriteLine("    <dc:title>" + sTitle + "</dc:title>")
         xOUT.WriteLine("    <dc:language>ja</dc:language>")
-        xOUT.WriteLine("    <dc:creator>" + coData + "</dc:creator>")
-        xOUT.WriteLine("    <dc:publisher>" + BokID + "</dc:publisher>")
-        xOUT.WriteLine("    <dc:description>" + UyStr + "</dc:description>")
+        xOUT.WriteLine("    <dc:creator>" + sCreator + "</dc:creator>")
+        xOUT.WriteLine("    <dc:publisher>" + sPublisher + "</dc:publisher>")
+        xOUT.WriteLine("    <dc:description>" + sDescription + "</dc:description>")
         ' The identifier joins creator, publisher, title and the current time, formatted by the
         ' current culture with colons dropped, so it changes on every run.
-        xOUT.WriteLine("    <dc:identifier id" + Chr(61) + Chr(34) + "BookID" + Chr(34) + ">" + coData + BokID + sError + CStr(Now()).Replace(":", "") + "</dc:identifier>")
-        xOUT.WriteLine("    <dc:date>" + str + "</dc:date>")
-        xOUT.WriteLine("    <meta property=" + Chr(34) + "dcterms:modified" + Chr(34) + ">" + ManHead + "</meta>")
+        xOUT.WriteLine("    <dc:identifier id=" + Chr(34) + "BookID" + Chr(34) + ">" + sCreator + sPublisher + sTitle + CStr(Now()).Replace(":", "") + "</dc:identifier>")
+        xOUT.WriteLine("    <dc:date>" + sDate + "</dc:date>")
+        xOUT.WriteLine("    <meta property=" + Chr(34) + "dcterms:modified" + Chr(34) + ">" + sModified + "</meta>")
         xOUT.WriteLine("    <meta property=" + Chr(34) + "rendition:layout" + Chr(34) + ">pre-paginated</meta>")
 
 
@@ -414,7 +413,7 @@ Module arieler04
             xOUT.WriteLine("<dc:subject>" + keys(tt) + "</dc:subject>")
         Next
 
-        xOUT.WriteLine("    <meta content=" + Chr(34) + MnFile + Chr(34) + " name=" + Chr(34) + "cover" + Chr(34) + " />")
+        xOUT.WriteLine("    <meta content=" + Chr(34) + sCover + Chr(34) + " name=" + Chr(34) + "cover" + Chr(34) + " />")
 
 
         xOUT.WriteLine("  </metadata>")
@@ -445,10 +444,10 @@ Module arieler04
 
         ' The cover image id is its file name, for example cover.jpg, which keeps it apart from
         ' the coverpage item.
-        xOUT.WriteLine("    <item id=" + Chr(34) + MnFile + Chr(34))
-        xOUT.WriteLine("      href=" + Chr(34) + "images/" + MnFile + Chr(34))
+        xOUT.WriteLine("    <item id=" + Chr(34) + sCover + Chr(34))
+        xOUT.WriteLine("      href=" + Chr(34) + "images/" + sCover + Chr(34))
         xOUT.WriteLine("      properties=" + Chr(34) + "cover-image" + Chr(34))
-        ImageFile = GetFileExt(MnFile)
+        ImageFile = GetFileExt(sCover)
         ' Extensions other than the four listed get an empty media-type.
         Select Case ImageFile
             Case ".JPG", ".JPEG"
@@ -515,35 +514,35 @@ Module arieler04
         Form1.Label3.Text = "EPUBファイルを作成しています。"
         System.Windows.Forms.Application.DoEvents()
 
-        ZipForge = New Ionic.Zip.ZipFile
+        EpubZip = New Ionic.Zip.ZipFile
 
-        Using ZipForge
-            Dim builtFparh As String = Form1.TextBox2.Text
+        Using EpubZip
+            Dim builtFpath As String = Form1.TextBox2.Text
             '文字コードをShiftJisに設定(和名称を含む場合の対応)
-            ZipForge.AlternateEncoding = System.Text.Encoding.GetEncoding("shift_jis")
+            EpubZip.AlternateEncoding = System.Text.Encoding.GetEncoding("shift_jis")
             '無圧縮
-            ZipForge.CompressionLevel = Ionic.Zlib.CompressionLevel.None
+            EpubZip.CompressionLevel = Ionic.Zlib.CompressionLevel.None
             '更新日時を保存しない
-            ZipForge.EmitTimesInWindowsFormatWhenSaving = False
+            EpubZip.EmitTimesInWindowsFormatWhenSaving = False
 
             '最初に無圧縮で[mimetype]を格納
             Dim fname1 As String = TmpDir + "mimetype"
             ' mimetype must be the first entry, stored uncompressed at the archive root. It is
             ' added before the compression level is raised because an entry takes the level in
             ' force when it is added.
-            ZipForge.AddFile(fname1, "")
+            EpubZip.AddFile(fname1, "")
 
             '以下は圧縮率を最大に
-            ZipForge.CompressionLevel = Ionic.Zlib.CompressionLevel.BestCompression
+            EpubZip.CompressionLevel = Ionic.Zlib.CompressionLevel.BestCompression
 
             'EPUBに必要なディレクトリを追加
             Dim xFn2 As String = TmpDir + "PRILEFEN"
             Dim xFn3 As String = TmpDir + "META-INF"
-            ZipForge.AddDirectory(xFn2, "PRILEFEN")
-            ZipForge.AddDirectory(xFn3, "META-INF")
+            EpubZip.AddDirectory(xFn2, "PRILEFEN")
+            EpubZip.AddDirectory(xFn3, "META-INF")
 
             'しめ
-            ZipForge.Save(builtFparh)
+            EpubZip.Save(builtFpath)
 
         End Using
 
